@@ -19,10 +19,9 @@ Public Class clsCodeCompileError
         Me.LineSeparator = lineSeparator
 
         ' Splitting runs once, on the first GetCompiledCodeLines call, and every call returns that
-        ' same list. CChar keeps only the separator's first character, so vbCrLf splits on the
-        ' carriage return alone.
+        ' same list.
         _LazyCompiledCodeLines = New Lazy(Of List(Of String))(
-            Function() If(compiledCode.Split(CChar(lineSeparator))?.ToList(),
+            Function() If(compiledCode.Split({lineSeparator}, StringSplitOptions.None)?.ToList(),
                           New List(Of String)))
     End Sub
 End Class
