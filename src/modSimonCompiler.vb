@@ -576,9 +576,8 @@ Public Module modSimonCompiler
                     Case clsRegel.RegelCTyp.formel
                         CValue = "Cache.GetFormelErgFromMain(""" & singleDetail.CValue & """)"
                     Case clsRegel.RegelCTyp.[String]
-                        ' The value is placed between quotes unchanged, so it has to be free of
-                        ' double quotes.
-                        CValue = """" & singleDetail.CValue & """"
+                        ' Double quotes in the value are doubled inside the literal.
+                        CValue = """" & Replace(singleDetail.CValue, """", """""") & """"
                     Case clsRegel.RegelCTyp.TriggerState
                         DatakonfigWert = "True"
                         CValue = DatakonfigWert
@@ -677,9 +676,9 @@ Public Module modSimonCompiler
                                     ' "A" LF "B" yields "A" &, a line break, then "B". The value
                                     ' is "AB" without the break, unlike the full text passed as
                                     ' the first sendMail argument, which keeps vbLf.
-                                    TextL3 = TextL3.Replace(vbLf, """ &" & vbLf & """")
+                                    TextL3 = TextL3.Replace("""", """""").Replace(vbLf, """ &" & vbLf & """")
 
-                                    CodeRegelErgTmp = CodeRegelErgTmp & Environment.NewLine & "Mail" & Regel.RegelErg.IndexOf(RegelErg) & ".sendMail(Cache.MeldungTextReplace(""" & Meldung.getFullTextForEmail.Replace(vbLf, """ & vbLf &" & vbLf & """") & """), Cache.MailZielReplace(""" & Meldung.Ziel & """), Cache.MeldungTextReplace(""" & TextL3 & """))"
+                                    CodeRegelErgTmp = CodeRegelErgTmp & Environment.NewLine & "Mail" & Regel.RegelErg.IndexOf(RegelErg) & ".sendMail(Cache.MeldungTextReplace(""" & Meldung.getFullTextForEmail.Replace("""", """""").Replace(vbLf, """ & vbLf &" & vbLf & """") & """), Cache.MailZielReplace(""" & Replace(Meldung.Ziel, """", """""") & """), Cache.MeldungTextReplace(""" & TextL3 & """))"
                                     CodeRegelErgTmp = CodeRegelErgTmp & Environment.NewLine & "Mail" & Regel.RegelErg.IndexOf(RegelErg) & " = Nothing"
 
                                 Case clsMeldung.MeldungTyp.Log
@@ -703,9 +702,9 @@ Public Module modSimonCompiler
                                     ' These texts are not passed through MeldungTextReplace. In
                                     ' the generated code, Text1 to Text4 are joined with
                                     ' Environment.NewLine.
-                                    CodeRegelErgTmp = CodeRegelErgTmp & Environment.NewLine & "Cache.SendSMSForRegeln(""" & Meldung.Ziel & """, """ & Meldung.Text1 & """ & Environment.NewLine & """ & Meldung.Text2 & """ & Environment.NewLine & """ & Meldung.Text3 & """ & Environment.NewLine & """ & Meldung.Text4 & """, """ & Meldung.Text5 & """, """ & Meldung.sName & """)"
+                                    CodeRegelErgTmp = CodeRegelErgTmp & Environment.NewLine & "Cache.SendSMSForRegeln(""" & Replace(Meldung.Ziel, """", """""") & """, """ & Replace(Meldung.Text1, """", """""") & """ & Environment.NewLine & """ & Replace(Meldung.Text2, """", """""") & """ & Environment.NewLine & """ & Replace(Meldung.Text3, """", """""") & """ & Environment.NewLine & """ & Replace(Meldung.Text4, """", """""") & """, """ & Replace(Meldung.Text5, """", """""") & """, """ & Meldung.sName & """)"
                                 Case clsMeldung.MeldungTyp.PUSH
-                                    CodeRegelErgTmp = CodeRegelErgTmp & Environment.NewLine & "Cache.SendPUSHForRegeln(Cache.MeldungTextReplace(""" & Meldung.Text1 & """), Cache.MeldungTextReplace(""" & Meldung.Text2 & """), Cache.MeldungTextReplace(""" & Meldung.Text3 & """))"
+                                    CodeRegelErgTmp = CodeRegelErgTmp & Environment.NewLine & "Cache.SendPUSHForRegeln(Cache.MeldungTextReplace(""" & Replace(Meldung.Text1, """", """""") & """), Cache.MeldungTextReplace(""" & Replace(Meldung.Text2, """", """""") & """), Cache.MeldungTextReplace(""" & Replace(Meldung.Text3, """", """""") & """))"
 
                             End Select
 
@@ -741,12 +740,12 @@ Public Module modSimonCompiler
                             Case clsRegel.RegelCTyp.DK
                                 CodeRegelErgTmpErgValue = "Cache.RegelWert(""" & RegelErg.ErgValue & """, asTemp:=False, valuetyp:=4)"
                             Case clsRegel.RegelCTyp.[String]
-                                ' A numeric value is emitted unquoted so the target receives a
-                                ' number; anything else becomes a string literal.
+                                ' A numeric value is emitted as an invariant number literal so the
+                                ' target receives a number; anything else becomes a string literal.
                                 If PortingFromFramework.IsNumeric(RegelErg.ErgValue) Then
-                                    CodeRegelErgTmpErgValue = RegelErg.ErgValue
+                                    CodeRegelErgTmpErgValue = CDbl(RegelErg.ErgValue).ToString(Globalization.CultureInfo.InvariantCulture)
                                 Else
-                                    CodeRegelErgTmpErgValue = """" & RegelErg.ErgValue & """"
+                                    CodeRegelErgTmpErgValue = """" & Replace(RegelErg.ErgValue, """", """""") & """"
                                 End If
                             Case clsRegel.RegelCTyp.formel
                                 CodeRegelErgTmpErgValue = "Cache.GetFormelErg(""" & RegelErg.ErgValue & """)"

@@ -1,4 +1,5 @@
 Imports System.Collections.ObjectModel
+Imports System.Globalization
 Imports SiMon_Classes
 Imports SiMon_Compile_DLL
 Imports Xunit
@@ -96,6 +97,7 @@ Public Class JobTests
         CompileRules({
             Regel("ByDK", {Detail("A", "=", "B", clsRegel.RegelCTyp.DK)}, {}),
             Regel("ByString", {Detail("A", "=", "3")}, {}),
+            Regel("ByQuote", {Detail("Q", "=", "12"" Rohr")}, {}),
             Regel("ByFormel", {Detail("A", "<", "F", clsRegel.RegelCTyp.formel)}, {}),
             Regel("ByTriggerState", {triggerState}, {}),
             Regel("AndFalse", {Detail("A", "=", "3"), Detail("A", "=", "4")}, {}, "And"),
@@ -103,8 +105,9 @@ Public Class JobTests
         _Cache.RegelWert("A") = 3
         _Cache.RegelWert("B") = 3
         _Cache.RegelWert("F") = 10
+        _Cache.RegelWert("Q") = "12"" Rohr"
 
-        For Each name In {"ByDK", "ByString", "ByFormel", "ByTriggerState", "OrTrue"}
+        For Each name In {"ByDK", "ByString", "ByQuote", "ByFormel", "ByTriggerState", "OrTrue"}
             RunRule(name)
             Assert.True(1 = _Cache.RegelWert(name), name)
         Next
@@ -116,25 +119,33 @@ Public Class JobTests
     <Fact>
     Public Sub Regel_Actions()
         Dim meldungen = {
-            New clsMeldung With {.sName = "Mail", .Typ = clsMeldung.MeldungTyp.eMail, .Ziel = "ops@example.org", .Text1 = "Alarm", .Text3 = "Halle 2"},
-            New clsMeldung With {.sName = "Sms", .Typ = clsMeldung.MeldungTyp.SMS, .Ziel = "0123", .Text1 = "a", .Text2 = "b", .Text3 = "c", .Text4 = "d", .Text5 = "e"},
-            New clsMeldung With {.sName = "Push", .Typ = clsMeldung.MeldungTyp.PUSH, .Text1 = "p1", .Text2 = "p2", .Text3 = "p3"},
+            New clsMeldung With {.sName = "Mail", .Typ = clsMeldung.MeldungTyp.eMail, .Ziel = """Ops"" <ops@example.org>", .Text1 = "Alarm", .Text3 = "Halle ""2"""},
+            New clsMeldung With {.sName = "Sms", .Typ = clsMeldung.MeldungTyp.SMS, .Ziel = "0123", .Text1 = "a ""1""", .Text2 = "b", .Text3 = "c", .Text4 = "d", .Text5 = "e"},
+            New clsMeldung With {.sName = "Push", .Typ = clsMeldung.MeldungTyp.PUSH, .Text1 = "p""1""", .Text2 = "p2", .Text3 = "p3"},
             New clsMeldung With {.sName = "Internal", .Typ = clsMeldung.MeldungTyp.InternalMessage}}
         _Cache.Meldungen.AddRange(meldungen)
         _Cache.Exports.Add("ExportKnown")
-        CompileRules({Regel("Act", {Detail("A", "=", "1")}, {
-            Erg(clsRegel.RegelCTyp.DK, True, "Source", "FromDK"),
-            Erg(clsRegel.RegelCTyp.String, True, "7", "FromNumber"),
-            Erg(clsRegel.RegelCTyp.String, True, "abc", "FromText"),
-            Erg(clsRegel.RegelCTyp.formel, True, "F", "FromFormel"),
-            Erg(clsRegel.RegelCTyp.TriggerState, True, "x", "Never"),
-            Erg(clsRegel.RegelCTyp.Export, True, "ExportKnown"),
-            Erg(clsRegel.RegelCTyp.Export, True, "ExportUnknown"),
-            Erg(clsRegel.RegelCTyp.Meldung, True, Nothing, "Mail"),
-            Erg(clsRegel.RegelCTyp.Meldung, True, Nothing, "Sms"),
-            Erg(clsRegel.RegelCTyp.Meldung, True, Nothing, "Push"),
-            Erg(clsRegel.RegelCTyp.Meldung, True, Nothing, "Internal"),
-            Erg(clsRegel.RegelCTyp.Macro, True, "M1")})}, meldungen)
+        ' A German decimal comma passes the numeric check under de-DE.
+        Dim culture As CultureInfo = CultureInfo.CurrentCulture
+        CultureInfo.CurrentCulture = New CultureInfo("de-DE")
+        Try
+            CompileRules({Regel("Act", {Detail("A", "=", "1")}, {
+                Erg(clsRegel.RegelCTyp.DK, True, "Source", "FromDK"),
+                Erg(clsRegel.RegelCTyp.String, True, "7", "FromNumber"),
+                Erg(clsRegel.RegelCTyp.String, True, "0,5", "FromDecimal"),
+                Erg(clsRegel.RegelCTyp.String, True, "say ""hi""", "FromText"),
+                Erg(clsRegel.RegelCTyp.formel, True, "F", "FromFormel"),
+                Erg(clsRegel.RegelCTyp.TriggerState, True, "x", "Never"),
+                Erg(clsRegel.RegelCTyp.Export, True, "ExportKnown"),
+                Erg(clsRegel.RegelCTyp.Export, True, "ExportUnknown"),
+                Erg(clsRegel.RegelCTyp.Meldung, True, Nothing, "Mail"),
+                Erg(clsRegel.RegelCTyp.Meldung, True, Nothing, "Sms"),
+                Erg(clsRegel.RegelCTyp.Meldung, True, Nothing, "Push"),
+                Erg(clsRegel.RegelCTyp.Meldung, True, Nothing, "Internal"),
+                Erg(clsRegel.RegelCTyp.Macro, True, "M1")})}, meldungen)
+        Finally
+            CultureInfo.CurrentCulture = culture
+        End Try
         _Cache.RegelWert("A") = 1
         _Cache.RegelWert("Source") = "from source"
         _Cache.RegelWert("F") = 2.5
@@ -143,14 +154,15 @@ Public Class JobTests
 
         Assert.Equal(Of Object)("from source", _Cache.RegelWert("FromDK"))
         Assert.Equal(7, _Cache.RegelWert("FromNumber"))
-        Assert.Equal(Of Object)("abc", _Cache.RegelWert("FromText"))
+        Assert.Equal(0.5, _Cache.RegelWert("FromDecimal"))
+        Assert.Equal(Of Object)("say ""hi""", _Cache.RegelWert("FromText"))
         Assert.Equal(2.5, _Cache.RegelWert("FromFormel"))
         Assert.Null(_Cache.RegelWert("Never"))
         Assert.Contains("DoExport ExportKnown", output)
         Assert.DoesNotContain("ExportUnknown", output)
-        Assert.Contains("sendMail to ops@example.org, subject Alarm: Alarm" & vbLf & "Halle 2", output)
-        Assert.Contains("SendSMSForRegeln 0123, a" & Environment.NewLine & "b" & Environment.NewLine & "c" & Environment.NewLine & "d, e, Sms", output)
-        Assert.Contains("SendPUSHForRegeln p1, p2, p3", output)
+        Assert.Contains("sendMail to ""Ops"" <ops@example.org>, subject Alarm: Alarm" & vbLf & "Halle ""2""", output)
+        Assert.Contains("SendSMSForRegeln 0123, a ""1""" & Environment.NewLine & "b" & Environment.NewLine & "c" & Environment.NewLine & "d, e, Sms", output)
+        Assert.Contains("SendPUSHForRegeln p""1"", p2, p3", output)
         Assert.Contains("MeldungToFile Internal", output)
         Assert.Contains("MacroAusfuehrenForRegel M1, Act", output)
         Assert.DoesNotContain("LogErrorForRegeln", output)
