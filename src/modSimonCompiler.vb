@@ -161,7 +161,7 @@ Public Module modSimonCompiler
                             diagnosticError.Add(diagnostic)
 
                             'Log Message Text
-                            Dim strText As String = String.Format("Text: {0}, line/column: {1}", diagnostic.GetMessage, diagnostic?.[Location]?.GetLineSpan())
+                            Dim strText As String = String.Format("Text: {0}, line/column: {1}", diagnostic.GetMessage, diagnostic?.Location?.GetLineSpan())
                             If messageCallback IsNot Nothing Then messageCallback.Invoke(strText)
                         End If
                     Next
@@ -683,15 +683,15 @@ Public Module modSimonCompiler
 
                                 Case clsMeldung.MeldungTyp.Log
                                     'ErrorMsg
-                                    CodeRegelErgTmp = CodeRegelErgTmp & Environment.NewLine & "'Cache.MessageWCFInst.WriteMsg(""" & Meldung.Ziel & """, 1, """", " & CStr(3) & ", " & CStr(0) & ", """", Cache.MeldungTextReplace(""" & Meldung.Text1 & """), Cache.MeldungTextReplace(""" & Meldung.Text2 & """), Cache.MeldungTextReplace(""" & Meldung.Text3 & """), Cache.MeldungTextReplace(""" & Meldung.Text4 & """), Cache.MeldungTextReplace(""" & Meldung.Text5 & """))"
+                                    CodeRegelErgTmp = CodeRegelErgTmp & Environment.NewLine & "'Cache.MessageWCFInst.WriteMsg(""" & Meldung.Ziel & """, 1, """", 3, 0, """", Cache.MeldungTextReplace(""" & Meldung.Text1 & """), Cache.MeldungTextReplace(""" & Meldung.Text2 & """), Cache.MeldungTextReplace(""" & Meldung.Text3 & """), Cache.MeldungTextReplace(""" & Meldung.Text4 & """), Cache.MeldungTextReplace(""" & Meldung.Text5 & """))"
 
                                 Case clsMeldung.MeldungTyp.Meldung
                                     'ErrorMsg
-                                    CodeRegelErgTmp = CodeRegelErgTmp & Environment.NewLine & "'Cache.MessageWCFInst.WriteMsg(""" & Meldung.Ziel & """, " & CStr(2) & ", """", " & CStr(0) & ", " & CStr(0) & ", """", Cache.MeldungTextReplace(""" & Meldung.Text1 & """), Cache.MeldungTextReplace(""" & Meldung.Text2 & """), Cache.MeldungTextReplace(""" & Meldung.Text3 & """), Cache.MeldungTextReplace(""" & Meldung.Text4 & """), Cache.MeldungTextReplace(""" & Meldung.Text5 & """))"
+                                    CodeRegelErgTmp = CodeRegelErgTmp & Environment.NewLine & "'Cache.MessageWCFInst.WriteMsg(""" & Meldung.Ziel & """, 2, """", 0, 0, """", Cache.MeldungTextReplace(""" & Meldung.Text1 & """), Cache.MeldungTextReplace(""" & Meldung.Text2 & """), Cache.MeldungTextReplace(""" & Meldung.Text3 & """), Cache.MeldungTextReplace(""" & Meldung.Text4 & """), Cache.MeldungTextReplace(""" & Meldung.Text5 & """))"
 
                                 Case clsMeldung.MeldungTyp.Notiz
                                     'ErrorMsg
-                                    CodeRegelErgTmp = CodeRegelErgTmp & Environment.NewLine & "'Cache.MessageWCFInst.WriteMsg(-1, " & CStr(4) & ", """", " & CStr(4) & ", " & CStr(0) & ", """", Cache.MeldungTextReplace(""" & Meldung.Text1 & """), Cache.MeldungTextReplace(""" & Meldung.Text2 & """), Cache.MeldungTextReplace(""" & Meldung.Text3 & """), Cache.MeldungTextReplace(""" & Meldung.Text4 & """), Cache.MeldungTextReplace(""" & Meldung.Text5 & """))"
+                                    CodeRegelErgTmp = CodeRegelErgTmp & Environment.NewLine & "'Cache.MessageWCFInst.WriteMsg(-1, 4, """", 4, 0, """", Cache.MeldungTextReplace(""" & Meldung.Text1 & """), Cache.MeldungTextReplace(""" & Meldung.Text2 & """), Cache.MeldungTextReplace(""" & Meldung.Text3 & """), Cache.MeldungTextReplace(""" & Meldung.Text4 & """), Cache.MeldungTextReplace(""" & Meldung.Text5 & """))"
 
                                 Case clsMeldung.MeldungTyp.InternalMessage
                                     'InternalMessage
